@@ -18,7 +18,7 @@ Module Startup
         Application.EnableVisualStyles()
         Application.DoEvents()
         ' Needs a path argument; args(0) throws when none is given.
-        Dim form As New B0(True, GetLongFileName(args(0)))
+        Dim form As New Reception.MainForm(True, GetLongFileName(args(0)))
         Application.Run(form)
         form = Nothing
     End Sub

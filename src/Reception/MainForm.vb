@@ -473,6 +473,9 @@ JumpDown1:
         Private Declare Function DeleteEncFile Lib "ADVAPI32" Alias "EncryptFileA" _
            (ByVal lpFileName As String) As Boolean
 
+        Private Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" _
+           (ByVal hwnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
+
         ''' <summary>
         ''' This returns the Boolean result of EncryptFileA for the given path.
         ''' </summary>
