@@ -99,19 +99,30 @@ int EncryptFileA(const char *path)
     return setxattr(map(path, b), "user.encrypted", "1", 1, 0) == 0;
 }
 
-/* Starts the file, with its parameters when given, as a new process: above 32 on success, 2 when
- * the file is not there. "\" is read as a separator. */
+/* s with each "\" read as a separator, written into buf. */
+static char *slashes(const char *s, char *buf)
+{
+    snprintf(buf, PATH_MAX, "%s", s);
+    for (char *c = buf; *c; c++)
+        if (*c == '\\')
+            *c = '/';
+    return buf;
+}
+
+/* Starts the file, with its parameters when given, as a new process working in the given directory:
+ * above 32 on success, 2 when the file is not there, 0 when it can not start there (as when the
+ * directory is not a folder). "\" is read as a separator. */
 int ShellExecuteA(void *hwnd, const char *operation, const char *file, const char *parameters,
                   const char *directory, int showCommand)
 {
-    char f[PATH_MAX], b[PATH_MAX];
+    char f[PATH_MAX], b[PATH_MAX], d[PATH_MAX], e[PATH_MAX];
     pid_t pid;
-    snprintf(f, sizeof f, "%s", file);
-    for (char *c = f; *c; c++)
-        if (*c == '\\')
-            *c = '/';
-    char *argv[] = { (char *)map(f, b), (char *)parameters, NULL };
+    posix_spawn_file_actions_t actions;
+    char *argv[] = { (char *)map(slashes(file, f), b), (char *)parameters, NULL };
     if (access(argv[0], F_OK) != 0)
         return 2;
-    return posix_spawn(&pid, argv[0], NULL, NULL, argv, environ) == 0 ? 42 : 0;
+    posix_spawn_file_actions_init(&actions);
+    if (directory)
+        posix_spawn_file_actions_addchdir_np(&actions, map(slashes(directory, d), e));
+    return posix_spawn(&pid, argv[0], &actions, NULL, argv, environ) == 0 ? 42 : 0;
 }

@@ -68,7 +68,7 @@ Public Class JobTests
         Dim startMenu As String = Path.Combine(run.User, "AppData", "Roaming", "Microsoft", "Windows", "Start Menu")
         Directory.CreateDirectory(startMenu)
         Dim output As String = run.Send("C:\Users\" & Environment.UserName & "\AppData\Roaming\Microsoft\Windows\Start Menu")
-        Assert.Contains("Secure Delete stand-in started", output)
+        Assert.Contains("Secure Delete stand-in started in " & run.AppFolder & ":", output)
         Assert.True(Directory.Exists(startMenu))
         Assert.Equal(New String() {Path.Combine(run.User, "AppData")}, Directory.GetFileSystemEntries(run.User))
     End Sub
@@ -78,7 +78,7 @@ Public Class JobTests
         Dim run As New Run()
         run.MakeFile("C/docs/old/a.txt", "a")
         Dim output As String = run.Send("C:\docs\old", "App", Yes, "Shred Now ?", Yes)
-        Assert.Contains("Secure Delete stand-in started", output)
+        Assert.Contains("Secure Delete stand-in started in " & run.AppFolder & ":", output)
         Dim entries As New List(Of String)(Directory.GetFileSystemEntries(run.Deletions, "*", SearchOption.AllDirectories))
         entries.Add(run.Deletions)
         Assert.Equal(4, entries.Count)

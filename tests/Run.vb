@@ -9,6 +9,9 @@ Public Class Run
     Public ReadOnly Drives As String = Path.Combine(Path.GetTempPath(), "drives-" & Guid.NewGuid().ToString("N"))
     Public ReadOnly User As String = Path.Combine(Drives, "C", "Users", Environment.UserName)
     Public ReadOnly Deletions As String = Path.Combine(User, "Secure Deletions.{645FF040-5081-101B-9F08-00AA002F954E}")
+    Private ReadOnly Root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../.."))
+    ''' <summary>The folder of App.exe, where the shredding tool is to start.</summary>
+    Public ReadOnly AppFolder As String = Path.Combine(Root, "src", "bin", "Debug", "net48")
 
     ''' <summary>
     ''' Writes a file under the drives folder ("C/docs/a.txt") and gives its path there.
@@ -25,8 +28,7 @@ Public Class Run
     ''' for that dialog and presses the key. Gives what the program and the tools it started printed.
     ''' </summary>
     Public Function Send(ByVal item As String, ParamArray answers() As String) As String
-        Dim root As String = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "../../../.."))
-        Dim start As New ProcessStartInfo(Path.Combine(root, "stubs/start.sh"), """" & item & """") With {
+        Dim start As New ProcessStartInfo(Path.Combine(Root, "stubs/start.sh"), """" & item & """") With {
             .UseShellExecute = False, .RedirectStandardOutput = True}
         start.EnvironmentVariables("WIN_DRIVES") = Drives
         Using app As Process = Process.Start(start)

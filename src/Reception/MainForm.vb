@@ -47,7 +47,7 @@ Namespace Reception
                 directoryName = Application.StartupPath
                 fileName = directoryName & "\Secure Delete.exe"
 
-                result = ShellExecute(0, "Open", fileName, Nothing, directoryName & "\Secure Delete.exe", SW_SHOWNORMAL)
+                result = ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
                 Application.Exit()
                 Exit Sub
             End If
@@ -244,7 +244,7 @@ Retry:
                         Dim result As Integer
                         directoryName = Application.StartupPath
                         fileName = directoryName & "\Secure Delete.exe"
-                        result = ShellExecute(0, "Open", fileName, Nothing, directoryName & "\Secure Delete.exe", SW_SHOWNORMAL)
+                        result = ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
                     End If
                 End If
                 If strSize < 1 And strSize1 >= 1 Then
@@ -255,7 +255,7 @@ Retry:
                         Dim result As Integer
                         directoryName = Application.StartupPath
                         fileName = directoryName & "\Secure Delete.exe"
-                        result = ShellExecute(0, "Open", fileName, Nothing, directoryName & "\Secure Delete.exe", SW_SHOWNORMAL)
+                        result = ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
                     End If
                 End If
                 If strSize >= 1 Then
@@ -266,7 +266,7 @@ Retry:
                         Dim result As Integer
                         directoryName = Application.StartupPath
                         fileName = directoryName & "\Secure Delete.exe"
-                        result = ShellExecute(0, "Open", fileName, Nothing, directoryName & "\Secure Delete.exe", SW_SHOWNORMAL)
+                        result = ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
                     End If
                 End If
 
