@@ -1,5 +1,5 @@
 /* Stand-in for the Windows DLL functions that the program declares: kernel32 GetLongPathNameA,
- * ADVAPI32 EncryptFileA and shell32 ShellExecuteA. The build places it beside App.exe as
+ * ADVAPI32 EncryptFileW and shell32 ShellExecuteA. The build places it beside App.exe as
  * libkernel32.so, libADVAPI32.so and libshell32.so.
  * Loaded with LD_PRELOAD, it also stands in for the Windows file namespace: in the libc calls with a
  * path that Mono makes, a path holding a drive letter ("C:\Users\u\x", or "/current/folder/C:\Users\u\x"
@@ -9,6 +9,7 @@
 #include <dirent.h>
 #include <dlfcn.h>
 #include <fcntl.h>
+#include <iconv.h>
 #include <limits.h>
 #include <spawn.h>
 #include <stdarg.h>
@@ -92,11 +93,20 @@ unsigned int GetLongPathNameA(const char *shortPath, char *longPath, unsigned in
     return n;
 }
 
-/* Windows' file encryption is not rebuilt: the path is marked with the attribute user.encrypted. */
-int EncryptFileA(const char *path)
+/* Windows' file encryption is not rebuilt: the path, in UTF-16, is marked with the attribute
+ * user.encrypted. */
+int EncryptFileW(const unsigned short *path)
 {
-    char b[PATH_MAX];
-    return setxattr(map(path, b), "user.encrypted", "1", 1, 0) == 0;
+    char u[PATH_MAX], b[PATH_MAX], *in = (char *)path, *out = u;
+    size_t n = 0, left = sizeof u - 1;
+    while (path[n])
+        n++;
+    n *= 2;
+    iconv_t cd = iconv_open("UTF-8", "UTF-16LE");
+    size_t r = iconv(cd, &in, &n, &out, &left);
+    iconv_close(cd);
+    *out = 0;
+    return r != (size_t)-1 && setxattr(map(u, b), "user.encrypted", "1", 1, 0) == 0;
 }
 
 /* s with each "\" read as a separator, written into buf. */

@@ -270,7 +270,7 @@ Retry:
                     End If
                 End If
 
-                ' EncryptFileA is applied to every file and subfolder first, and to the root
+                ' EncryptFileW is applied to every file and subfolder first, and to the root
                 ' folder last.
                 strFolder = "C:\Users\" & Environment.UserName & "\Secure Deletions.{645FF040-5081-101B-9F08-00AA002F954E}"
                 ReadAttributesOfFiles(strFolder)
@@ -468,16 +468,17 @@ JumpDown1:
         End Sub
 
         ''' <summary>
-        ''' Declare with an "A" alias passes the String as ANSI text to EncryptFileA.
+        ''' Declare Unicode with the "W" alias passes the String as UTF-16 text to EncryptFileW, so
+        ''' names outside the ANSI code page are kept.
         ''' </summary>
-        Private Declare Function DeleteEncFile Lib "ADVAPI32" Alias "EncryptFileA" _
-           (ByVal lpFileName As String) As Boolean
+        Private Declare Unicode Function DeleteEncFile Lib "ADVAPI32" Alias "EncryptFileW" _
+           (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal lpFileName As String) As Boolean
 
         Private Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" _
            (ByVal hwnd As Integer, ByVal lpOperation As String, ByVal lpFile As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpParameters As String, ByVal lpDirectory As String, ByVal nShowCmd As Integer) As Integer
 
         ''' <summary>
-        ''' This returns the Boolean result of EncryptFileA for the given path.
+        ''' This returns the Boolean result of EncryptFileW for the given path.
         ''' </summary>
         Public Function DeleteAttrib(ByVal strFileName As String) As Boolean
             DeleteAttrib = DeleteEncFile(strFileName)
