@@ -81,14 +81,17 @@ int open(const char *p, int flags, ...)
     return real(map(p, b), flags, mode);
 }
 
-/* Copies an existing path unchanged and returns its length; 0 when it is missing or does not fit. */
+/* Copies an existing path unchanged and returns its length; 0 when it is missing, and the size needed
+ * (with the closing 0) when it does not fit. */
 unsigned int GetLongPathNameA(const char *shortPath, char *longPath, unsigned int size)
 {
     char b[PATH_MAX];
     struct stat st;
     size_t n = strlen(shortPath);
-    if (stat(map(shortPath, b), &st) != 0 || n >= size)
+    if (stat(map(shortPath, b), &st) != 0)
         return 0;
+    if (n >= size)
+        return n + 1;
     memcpy(longPath, shortPath, n + 1);
     return n;
 }

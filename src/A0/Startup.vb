@@ -13,6 +13,7 @@ Module Startup
             key.SetValue("receive", "1")
 
         End If
+        key.Close()
 
 
         Application.EnableVisualStyles()
@@ -30,8 +31,13 @@ Module Startup
         sLongFileName = Space(255)
         lLen = Len(sLongFileName)
         ' Returns the copied length, or 0 on failure; Left then strips the space padding, giving
-        ' an empty string for an unresolvable path.
+        ' an empty string for an unresolvable path. A buffer that is too small gives the size
+        ' needed instead, and the call is made again with a buffer of that size.
         lPathLength = GetLongPathName(sShortFileName, sLongFileName, lLen)
+        If lPathLength > lLen Then
+            sLongFileName = Space(CInt(lPathLength))
+            lPathLength = GetLongPathName(sShortFileName, sLongFileName, CInt(lPathLength))
+        End If
         Return Left(sLongFileName, CInt(lPathLength))
     End Function
 
