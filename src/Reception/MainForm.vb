@@ -146,7 +146,7 @@ Retry:
                 ' from "C:\a\b.txt".
                 theDrive = fso.GetDriveName(fileOrfolder)
 
-                If fileOrfolder = theDrive & "Secure Deletions.{645FF040-5081-101B-9F08-00AA002F954E}" Then
+                If fileOrfolder = theDrive & "\Secure Deletions.{645FF040-5081-101B-9F08-00AA002F954E}" Then
                     End
                     Application.Exit()
                     Exit Sub

@@ -20,7 +20,7 @@ Namespace Aspose.Obfuscator
 				Return Me.text
 			End Get
 			Set(value As String)
-				value = Me.text
+				Me.text = value
 			End Set
 		End Property
 	End Class
