@@ -24,6 +24,15 @@
 
 extern char **environ;
 
+/* s with each "\" turned into "/", in place. */
+static char *slashes(char *s)
+{
+    for (char *c = s; *c; c++)
+        if (*c == '\\')
+            *c = '/';
+    return s;
+}
+
 /* The host path for p, written into buf; p itself when it holds no drive letter or WIN_DRIVES is unset. */
 static const char *map(const char *p, char *buf)
 {
@@ -35,9 +44,7 @@ static const char *map(const char *p, char *buf)
             && (s[2] == '\\' || s[2] == '/' || !s[2])) {
             if (snprintf(buf, PATH_MAX, "%s/%c%s", root, toupper((unsigned char)s[0]), s + 2) >= PATH_MAX)
                 return p;
-            for (char *c = buf + strlen(root); *c; c++)
-                if (*c == '\\')
-                    *c = '/';
+            slashes(buf + strlen(root));
             return buf;
         }
     }
@@ -112,16 +119,6 @@ int EncryptFileW(const unsigned short *path)
     return r != (size_t)-1 && setxattr(map(u, b), "user.encrypted", "1", 1, 0) == 0;
 }
 
-/* s with each "\" read as a separator, written into buf. */
-static char *slashes(const char *s, char *buf)
-{
-    snprintf(buf, PATH_MAX, "%s", s);
-    for (char *c = buf; *c; c++)
-        if (*c == '\\')
-            *c = '/';
-    return buf;
-}
-
 /* Starts the file, with its parameters when given, as a new process working in the given directory:
  * above 32 on success, 2 when the file is not there, 0 when it can not start there (as when the
  * directory is not a folder). "\" is read as a separator. */
@@ -131,11 +128,13 @@ int ShellExecuteA(void *hwnd, const char *operation, const char *file, const cha
     char f[PATH_MAX], b[PATH_MAX], d[PATH_MAX], e[PATH_MAX];
     pid_t pid;
     posix_spawn_file_actions_t actions;
-    char *argv[] = { (char *)map(slashes(file, f), b), (char *)parameters, NULL };
+    snprintf(f, sizeof f, "%s", file);
+    snprintf(d, sizeof d, "%s", directory ? directory : "");
+    char *argv[] = { (char *)map(slashes(f), b), (char *)parameters, NULL };
     if (access(argv[0], F_OK) != 0)
         return 2;
     posix_spawn_file_actions_init(&actions);
     if (directory)
-        posix_spawn_file_actions_addchdir_np(&actions, map(slashes(directory, d), e));
+        posix_spawn_file_actions_addchdir_np(&actions, map(slashes(d), e));
     return posix_spawn(&pid, argv[0], &actions, NULL, argv, environ) == 0 ? 42 : 0;
 }
