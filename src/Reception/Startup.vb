@@ -1,4 +1,4 @@
-Namespace A0
+Namespace Reception
 Module Startup
     Declare Ansi Function GetLongPathName Lib "kernel32" Alias "GetLongPathNameA" (ByVal lpszShortPath As String, ByVal lpszLongPath As String, ByVal cchBuffer As Integer) As Integer
 
