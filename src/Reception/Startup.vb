@@ -19,14 +19,13 @@ Module Startup
         Application.EnableVisualStyles()
         Application.DoEvents()
         ' Needs a path argument; args(0) throws when none is given.
-        Dim form As New Reception.MainForm(True, GetLongFileName(args(0)))
+        Dim form As New MainForm(True, GetLongFileName(args(0)))
         Application.Run(form)
-        form = Nothing
     End Sub
 
     Function GetLongFileName(ByVal sShortFileName As String) As String
         Dim lLen As Integer
-        Dim lPathLength As Long
+        Dim lPathLength As Integer
         Dim sLongFileName As String
         sLongFileName = Space(255)
         lLen = Len(sLongFileName)
@@ -35,10 +34,10 @@ Module Startup
         ' needed instead, and the call is made again with a buffer of that size.
         lPathLength = GetLongPathName(sShortFileName, sLongFileName, lLen)
         If lPathLength > lLen Then
-            sLongFileName = Space(CInt(lPathLength))
-            lPathLength = GetLongPathName(sShortFileName, sLongFileName, CInt(lPathLength))
+            sLongFileName = Space(lPathLength)
+            lPathLength = GetLongPathName(sShortFileName, sLongFileName, lPathLength)
         End If
-        Return Left(sLongFileName, CInt(lPathLength))
+        Return Left(sLongFileName, lPathLength)
     End Function
 
 End Module
