@@ -15,7 +15,7 @@ Namespace Aspose.Obfuscator
 			Me.text = watermarkText
 		End Sub
 
-		Public Overridable Property a() As String
+		Public Overridable Property WatermarkText() As String
 			Get
 				Return Me.text
 			End Get
