@@ -273,9 +273,9 @@ Retry:
                 ' EncryptFileW is applied to every file and subfolder first, and to the root
                 ' folder last.
                 strFolder = "C:\Users\" & Environment.UserName & "\Secure Deletions.{645FF040-5081-101B-9F08-00AA002F954E}"
-                ReadAttributesOfFiles(strFolder)
+                EncryptContents(strFolder)
                 Thread.Sleep(10)
-                DeleteAttrib(strFolder)
+                EncryptPath(strFolder)
                 ' If the key is missing, myReg is Nothing. The resulting exception is swallowed
                 ' and Application.Exit still runs.
                 Dim myReg As Microsoft.Win32.RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Garlarix\Secure Deletions\Settings", True)
@@ -451,19 +451,19 @@ JumpDown1:
         ''' overwrites. For Each has already taken the array, so the outer loop is unaffected, but
         ''' the fields must not be read after the recursive call.
         ''' </summary>
-        Private Sub ReadAttributesOfFiles(ByVal strFolder As String)
+        Private Sub EncryptContents(ByVal strFolder As String)
             TheFiles = Directory.GetFiles(strFolder)
             Thread.Sleep(10)
             For Each OneFile In TheFiles
-                DeleteAttrib(OneFile)
+                EncryptPath(OneFile)
                 Thread.Sleep(10)
             Next
             Thread.Sleep(10)
             SubFolders = Directory.GetDirectories(strFolder)
             Thread.Sleep(10)
             For Each SubFolder In SubFolders
-                DeleteAttrib(SubFolder)
-                ReadAttributesOfFiles(SubFolder)
+                EncryptPath(SubFolder)
+                EncryptContents(SubFolder)
             Next
         End Sub
 
@@ -471,7 +471,7 @@ JumpDown1:
         ''' Declare Unicode with the "W" alias passes the String as UTF-16 text to EncryptFileW, so
         ''' names outside the ANSI code page are kept.
         ''' </summary>
-        Private Declare Unicode Function DeleteEncFile Lib "ADVAPI32" Alias "EncryptFileW" _
+        Private Declare Unicode Function EncryptFile Lib "ADVAPI32" Alias "EncryptFileW" _
            (<System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPWStr)> ByVal lpFileName As String) As Boolean
 
         Private Declare Function ShellExecute Lib "shell32.dll" Alias "ShellExecuteA" _
@@ -480,8 +480,8 @@ JumpDown1:
         ''' <summary>
         ''' This returns the Boolean result of EncryptFileW for the given path.
         ''' </summary>
-        Public Function DeleteAttrib(ByVal strFileName As String) As Boolean
-            DeleteAttrib = DeleteEncFile(strFileName)
+        Public Function EncryptPath(ByVal strFileName As String) As Boolean
+            EncryptPath = EncryptFile(strFileName)
         End Function
     End Class
 End Namespace
