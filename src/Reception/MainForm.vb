@@ -36,7 +36,6 @@ Namespace Reception
         Dim strFolder As String
 
         Private Sub MainForm_Load(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Load
-            Dim result As Integer
             Dim ans As DialogResult
             ' If the chosen item is this user's Start Menu folder, the shredding tool is launched
             ' instead and nothing is moved.
@@ -47,7 +46,7 @@ Namespace Reception
                 directoryName = Application.StartupPath
                 fileName = directoryName & "\Secure Delete.exe"
 
-                result = ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
+                ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
                 Application.Exit()
                 Exit Sub
             End If
@@ -241,10 +240,9 @@ Retry:
                     If rtnvalue = DialogResult.Yes Then
                         Dim directoryName As String
                         Dim fileName As String
-                        Dim result As Integer
                         directoryName = Application.StartupPath
                         fileName = directoryName & "\Secure Delete.exe"
-                        result = ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
+                        ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
                     End If
                 End If
                 If strSize < 1 And strSize1 >= 1 Then
@@ -252,10 +250,9 @@ Retry:
                     If rtnvalue = DialogResult.Yes Then
                         Dim directoryName As String
                         Dim fileName As String
-                        Dim result As Integer
                         directoryName = Application.StartupPath
                         fileName = directoryName & "\Secure Delete.exe"
-                        result = ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
+                        ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
                     End If
                 End If
                 If strSize >= 1 Then
@@ -263,10 +260,9 @@ Retry:
                     If rtnvalue = DialogResult.Yes Then
                         Dim directoryName As String
                         Dim fileName As String
-                        Dim result As Integer
                         directoryName = Application.StartupPath
                         fileName = directoryName & "\Secure Delete.exe"
-                        result = ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
+                        ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
                     End If
                 End If
 
