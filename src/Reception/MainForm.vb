@@ -224,18 +224,18 @@ Retry:
             Try
                 'Get the size of the directory
                 SecureDeletions1 = "C:\Users\" & Environment.UserName & "\Secure Deletions.{645FF040-5081-101B-9F08-00AA002F954E}"
-                Dim intSize As Long
-                Dim strSize1 As String
+                Dim sizeInBytes As Long
+                Dim sizeInKB As String
                 ' A read that fails leaves a partial total, because DirSize swallows errors.
-                intSize = Me.DirSize(SecureDeletions1, True)
+                sizeInBytes = Me.DirSize(SecureDeletions1, True)
                 ' Integer division is used throughout. For example, 5,000,000 bytes gives 4882 KB
-                ' and 4 MB. strSize1 is a String, so the comparisons below convert it back to a
+                ' and 4 MB. sizeInKB is a String, so the comparisons below convert it back to a
                 ' number.
-                strSize1 = intSize \ 1024
-                Dim strSize As Integer = intSize \ 1048576
+                sizeInKB = sizeInBytes \ 1024
+                Dim sizeInMB As Integer = sizeInBytes \ 1048576
                 ' The three branches are mutually exclusive: under 1 KB, 1 KB up to under 1 MB,
                 ' and 1 MB or more.
-                If strSize1 < 1 Then
+                If sizeInKB < 1 Then
                     Dim rtnvalue As DialogResult = MessageBox.Show("Item(s) have been moved to the Secure Deletions folder." & vbCrLf & " " & vbCrLf & "(If the move was not successful the item(s) were most likely open or in use.)" & vbCrLf & " " & vbCrLf & "The Secure Deletions Folder size is now less than a kilobyte." & vbCrLf & " " & vbCrLf & "Do you want to shred the Secure Deletions folder at this time?", "Shred Now ?", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                     If rtnvalue = DialogResult.Yes Then
                         Dim directoryName As String
@@ -245,8 +245,8 @@ Retry:
                         ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
                     End If
                 End If
-                If strSize < 1 And strSize1 >= 1 Then
-                    Dim rtnvalue As DialogResult = MessageBox.Show("Item(s) have been moved to the Secure Deletions folder." & vbCrLf & " " & vbCrLf & "(If the move was not successful the item(s) were most likely open or in use.)" & vbCrLf & " " & vbCrLf & "The Secure Deletions Folder size is now... " & strSize1 & " KB" & vbCrLf & " " & vbCrLf & "Do you want to shred the Secure Deletions folder at this time?", "Shred Now ?", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+                If sizeInMB < 1 And sizeInKB >= 1 Then
+                    Dim rtnvalue As DialogResult = MessageBox.Show("Item(s) have been moved to the Secure Deletions folder." & vbCrLf & " " & vbCrLf & "(If the move was not successful the item(s) were most likely open or in use.)" & vbCrLf & " " & vbCrLf & "The Secure Deletions Folder size is now... " & sizeInKB & " KB" & vbCrLf & " " & vbCrLf & "Do you want to shred the Secure Deletions folder at this time?", "Shred Now ?", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                     If rtnvalue = DialogResult.Yes Then
                         Dim directoryName As String
                         Dim fileName As String
@@ -255,8 +255,8 @@ Retry:
                         ShellExecute(0, "Open", fileName, Nothing, directoryName, SW_SHOWNORMAL)
                     End If
                 End If
-                If strSize >= 1 Then
-                    Dim rtnvalue As DialogResult = MessageBox.Show("Item(s) moved to the Secure Deletions folder." & vbCrLf & "  " & vbCrLf & "(If the move was not successful the item(s) were most likely open or in use.)" & vbCrLf & " " & vbCrLf & "The Secure Deletions Folder size is now... " & strSize & " MB" & vbCrLf & " " & vbCrLf & "Do you want to shred the Secure Deletions folder at this time?", "Shred Now ?", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
+                If sizeInMB >= 1 Then
+                    Dim rtnvalue As DialogResult = MessageBox.Show("Item(s) moved to the Secure Deletions folder." & vbCrLf & "  " & vbCrLf & "(If the move was not successful the item(s) were most likely open or in use.)" & vbCrLf & " " & vbCrLf & "The Secure Deletions Folder size is now... " & sizeInMB & " MB" & vbCrLf & " " & vbCrLf & "Do you want to shred the Secure Deletions folder at this time?", "Shred Now ?", MessageBoxButtons.YesNo, MessageBoxIcon.Question)
                     If rtnvalue = DialogResult.Yes Then
                         Dim directoryName As String
                         Dim fileName As String
