@@ -39,8 +39,8 @@ Namespace Reception
             Dim ans As DialogResult
             ' If the chosen item is this user's Start Menu folder, the shredding tool is launched
             ' instead and nothing is moved.
-            Dim myStartUpFolder As String = "C:\Users\" & Environment.UserName & "\AppData\Roaming\Microsoft\Windows\Start Menu"
-            If fileOrfolder = myStartUpFolder Then
+            Dim myStartMenuFolder As String = "C:\Users\" & Environment.UserName & "\AppData\Roaming\Microsoft\Windows\Start Menu"
+            If fileOrfolder = myStartMenuFolder Then
                 Dim directoryName As String
                 Dim fileName As String
                 directoryName = Application.StartupPath
